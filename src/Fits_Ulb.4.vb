@@ -1,0 +1,27 @@
+Option Explicit On
+Option Strict On
+Imports System.Linq
+Imports System.Xml.Serialization
+Partial Public Class Fits_Ulb
+    Private Function MakeBTWNummer(BTW As String, Code10 As String) As String
+        ' Stap 1: Initialiseer de Uitvoer String met de originele string
+        Dim Resultaat As String = BTW
+
+        ' Stap 2: Verwijder alle tekens die geen letter of cijfer zijn
+        Dim nieuw = Resultaat.Select(Function(c As Char) c).
+                Where(Function(c As Char) Char.IsLetterOrDigit(c))
+        ' Example: "be 0123.456" becomes "BE0123456".
+        Resultaat = (New String(nieuw.ToArray())).ToUpper()
+        ' Nothing equals "" in VB, so a missing country code adds nothing.
+        If Code10 <> "" Then
+            ' InStr gives 0 only when Code10 appears nowhere, so a match anywhere, not just at the
+            ' start, skips the prefix.
+            If InStr(Resultaat, Code10) = 0 Then
+                Resultaat = Code10 + Resultaat
+            End If
+        End If
+
+        Return Resultaat
+    End Function
+
+End Class

@@ -68,6 +68,31 @@ Partial Public Class Fits_Ulb
         Return xml
     End Function
 
+    ''' <summary>
+    ''' Gives the text that the Base64 holds, read as UTF-8.
+    ''' </summary>
+    Private Function Base64Decode(text As String) As String
+        Return System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(text))
+    End Function
+
+    ''' <summary>
+    ''' Sets Exclusive on every record. Per VAT rate, the exclusive sum becomes the rounded
+    ''' inclusive sum divided by (1 + rate / 100); the difference from the sum of ExclusiveOld goes
+    ''' onto the record of that rate with the largest absolute Inclusive, and every other record
+    ''' keeps ExclusiveOld. Three lines of 10.00 at 21% (8.26 each) give 30.00 / 1.21 = 24.79, so
+    ''' one line becomes 8.27.
+    ''' </summary>
+    Private Sub RecalcBTW(records As List(Of TaxRecord))
+        For Each group In records.GroupBy(Function(r) r.BTW)
+            For Each rec In group
+                rec.Exclusive = rec.ExclusiveOld
+            Next
+            Dim target As Decimal = Math.Round(group.Sum(Function(r) r.Inclusive) / (1 + group.Key / 100), 2)
+            Dim largest = group.OrderByDescending(Function(r) Math.Abs(r.Inclusive)).First()
+            largest.Exclusive += target - group.Sum(Function(r) r.ExclusiveOld)
+        Next
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Dispose(True)
         ' Cleanup has already run, so the finalizer is not needed.

@@ -59,7 +59,7 @@ Public Class Peppol
             Dim response1 As BaseResponse(Of SendInvoiceResponse) = PostAsync(Of BaseResponse(Of SendInvoiceResponse))("Peppol/Invoice", New SendInvoiceRequest() With {
                                                                                                                              .UBL = ubl,
                                                                                                                              .CallbackIdentifier = "hotel"
-                                                                                                                         }).Result
+                                                                                                                         })?.Result
 
             If response1 Is Nothing Then
                 ' Falls back to the stored exception text, or to a generic message when none was
@@ -87,7 +87,7 @@ Public Class Peppol
         Try
             ' The body is the JSON literal true, and the real parameters travel in the query
             ' string. False means either not on the network or a failed call.
-            Dim response As BaseResponse(Of Boolean) = PostAsync(Of BaseResponse(Of Boolean))($"Peppol/IsCustomerOnPeppol?identifier={identifier}&listId={scheme.Value}", True).Result
+            Dim response As BaseResponse(Of Boolean) = PostAsync(Of BaseResponse(Of Boolean))($"Peppol/IsCustomerOnPeppol?identifier={identifier}&listId={scheme.Value}", True)?.Result
 
             If response IsNot Nothing Then
                 bRetVal = response.Result

@@ -546,8 +546,8 @@ Partial Public Class Fits_Ulb
                                         If iR.HasRows Then
                                             Do While iR.Read
                                                 Count = iR("ItemCount") * NoteListEn
-                                                Amount = iR("Total") * Count
-                                                SubTotal = Amount * CDec(Count)
+                                                Amount = iR("Total") * NoteListEn
+                                                SubTotal = Amount
                                                 If Amount < 0 Then
                                                     Amount = -Amount
                                                     Count = -Count
@@ -616,7 +616,7 @@ Partial Public Class Fits_Ulb
                                                 Count = 1 * NoteListEn
 
                                                 Amount = iR("Price") * Count
-                                                SubTotal = Amount * CDec(Count)
+                                                SubTotal = Amount
                                                 If Amount < 0 Then
                                                     Amount = -Amount
                                                     Count = -Count
@@ -1033,7 +1033,7 @@ Partial Public Class Fits_Ulb
                                                 Do While iR.Read
                                                     Amount = iR("Total") * NoteSign
                                                     Count = iR("ItemCount")
-                                                    SubTotal = CDec(Price) * CDec(Count)
+                                                    SubTotal = Amount
                                                     If Amount < 0 Then
                                                         Amount = -Amount
                                                         Count = -Count

@@ -181,6 +181,8 @@ Public Class HotelDatabase
                     reply.Columns(columns)
                     rows.ForEach(AddressOf reply.Row)
                     reply.Done(doneToken, moreStatus Or &H10, rows.Count)
+                Else
+                    reply.Done(doneToken, moreStatus Or &H10, Math.Max(reader.RecordsAffected, 0))
                 End If
             Loop While reader.NextResult()
         End Using

@@ -42,3 +42,5 @@ insert into tblnotes (NoteID, FactNo, FactID, FactDate, BankAccountID, IsCredit,
 insert into tblStays (NoteID, Roomtype, DateFrom, DateTo, Adults, Childern, Babies, Price, Aantal, BTW, RekNum)
   values (3, 'Single room', '2026-11-28 00:00:00', '2026-11-30 00:00:00', 1, 0, 0, -80, 2, 6, '700000');
 insert into tblArticles (NoteID, Name1, Price, Aantal, BTW, RekNum) values (3, 'Dinner', -35, 1, 12, '700400');
+insert into tblHires (NoteID, RentalItemName, TimeFrom, TimeTo, ItemCount, Total, Price, BTW, RekNum)
+  values (3, 'Bicycle', '2026-11-29 10:00:00', '2026-11-29 16:00:00', 2, -30, -15, 21, '700200');

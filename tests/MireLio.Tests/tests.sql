@@ -1,0 +1,18 @@
+-- Test documents beside the stand-in's sample data.
+-- 1004: a note not flagged IsCredit whose total is negative (dbo.ACC_UBL_Type calls it a credit note).
+insert into tblnotes (NoteID, FactNo, FactID, FactDate, BankAccountID, IsCredit) values (4, 1004, 1, '2026-12-06 00:00:00', 1, 0);
+insert into tblArticles (NoteID, Name1, Price, Aantal, BTW, RekNum) values (4, 'Refund', -20, 1, 21, '700400');
+-- 1005: three lines of 10.00 at 21%, paid up to 2 cents, with the customer's Peppol ID on the document.
+insert into tblnotes (NoteID, FactNo, FactID, FactDate, BankAccountID, IsCredit, SchemeID, PeppolIdentification)
+  values (5, 1005, 1, '2026-12-07 00:00:00', 1, 0, '0208', '0987654321');
+insert into tblArticles (NoteID, Name1, Price, Aantal, BTW, RekNum) values (5, 'Lunch', 10, 1, 21, '700400'), (5, 'Parking', 10, 1, 21, '700400'), (5, 'Laundry', 10, 1, 21, '700400');
+insert into tblpayments values (5, '2026-12-07 00:00:00', 29.98);
+-- 1006: a customer without VAT number.
+insert into tblfacturatie (FactID, Naam, Contact, Adres, PostCode, Stad, Code10, BTW, VeniceID, IsVat)
+  values (2, 'Marie Dubois', '', 'Rue Haute 3', '1000', 'Bruxelles', 'BE', '', 7, 0);
+insert into tblnotes (NoteID, FactNo, FactID, FactDate, BankAccountID, IsCredit) values (6, 1006, 2, '2026-12-08 00:00:00', 1, 0);
+insert into tblArticles (NoteID, Name1, Price, Aantal, BTW, RekNum) values (6, 'Room', 100, 1, 6, '700000');
+-- 1007: a stay whose count can't be read.
+insert into tblnotes (NoteID, FactNo, FactID, FactDate, BankAccountID, IsCredit) values (7, 1007, 1, '2026-12-09 00:00:00', 1, 0);
+insert into tblStays (NoteID, Roomtype, DateFrom, DateTo, Adults, Childern, Babies, Price, Aantal, BTW, RekNum)
+  values (7, 'Suite', '2026-12-01 00:00:00', '2026-12-02 00:00:00', 2, 0, 0, 200, null, 6, '700000');

@@ -176,7 +176,8 @@ Public Class HotelDatabase
                     End While
                     Dim columns As New List(Of TdsColumn)
                     For c = 0 To reader.FieldCount - 1
-                        columns.Add(New TdsColumn With {.Name = reader.GetName(c), .Kind = Kind(reader.GetDataTypeName(c), rows.Select(Function(r) r(c)).Where(Function(v) Not TypeOf v Is DBNull).ToList())})
+                        Dim ordinal = c
+                        columns.Add(New TdsColumn With {.Name = reader.GetName(c), .Kind = Kind(reader.GetDataTypeName(c), rows.Select(Function(r) r(ordinal)).Where(Function(v) Not TypeOf v Is DBNull).ToList())})
                     Next
                     reply.Columns(columns)
                     rows.ForEach(AddressOf reply.Row)

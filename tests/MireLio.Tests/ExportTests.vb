@@ -27,6 +27,7 @@ Public Class ExportTests
                       "BuyerReference", "AccountingSupplierParty", "AccountingCustomerParty", "PaymentMeans", "PaymentTerms", "PrepaidPayment",
                       "TaxTotal", "LegalMonetaryTotal"}, invoice.Elements().Select(Function(e) e.Name.LocalName).Distinct().Take(16).ToArray())
         Assert.Equal("2026-11-30", Value(invoice, "cbc:IssueDate"))
+        Assert.Equal("PO-7781", Value(invoice, "cbc:BuyerReference"))
         Assert.Equal(Enumerable.Range(1, 13).Select(Function(i) i.ToString()), Lines(invoice).Select(Function(l) l.Element(Cbc + "ID").Value))
         Assert.Equal({"Coffee break", "Discount", " Projector", "Meeting room Linde", "Double room", "Half board", "Half board", "Half board",
                       "Minibar", "Bicycle", "Lounge", "Commission", "Prepayment account"}, Lines(invoice).Select(Function(l) Value(l, "cac:Item/cbc:Name")))

@@ -76,6 +76,14 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Export_CreditsTheLinesOfACreditedGroupInvoice()
+        Assert.Equal(0, _standIns.Export(2002, False))
+        Dim creditNote = Exported("CN00002002.xml")
+        Assert.Equal({"49.59", "206.61"}, Amounts(Lines(creditNote), "LineExtensionAmount"))
+        Assert.Equal("310.00", Value(creditNote, "cac:LegalMonetaryTotal/cbc:TaxInclusiveAmount"))
+    End Sub
+
+    <Fact>
     Public Sub Export_WritesANegativeDocumentAsCreditNote()
         Assert.Equal(0, _standIns.Export(1004, False))
         Assert.Equal("381", Value(Exported("CN00001004.xml"), "cbc:CreditNoteTypeCode"))

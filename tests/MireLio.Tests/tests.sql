@@ -16,3 +16,9 @@ insert into tblArticles (NoteID, Name1, Price, Aantal, BTW, RekNum) values (6, '
 insert into tblnotes (NoteID, FactNo, FactID, FactDate, BankAccountID, IsCredit) values (7, 1007, 1, '2026-12-09 00:00:00', 1, 0);
 insert into tblStays (NoteID, Roomtype, DateFrom, DateTo, Adults, Childern, Babies, Price, Aantal, BTW, RekNum)
   values (7, 'Suite', '2026-12-01 00:00:00', '2026-12-02 00:00:00', 2, 0, 0, 200, null, 6, '700000');
+-- 2002: a credited group invoice with a rental line (2 items, 60.00 in all) and a room.
+insert into tblInvoices (InvoiceID, IFactNo, IFactID, IFactDate, BankAccountID, IsCredit) values (2, 2002, 1, '2026-12-10 00:00:00', 1, 1);
+insert into tblHires (InvoiceID, RentalItemName, TimeFrom, TimeTo, ItemCount, Total, Price, BTW, RekNum)
+  values (2, 'Projector', '2026-11-20 14:30:00', '2026-11-20 17:00:00', 2, -60, -30, 21, '700200');
+insert into tblRooms (InvoiceID, RoomName, Persons, TimeFrom, TimeTo, Price, BTW, RekNum)
+  values (2, 'Meeting room Linde', 12, '2026-11-20 09:00:00', '2026-11-20 17:00:00', -250, 21, '700300');

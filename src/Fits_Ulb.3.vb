@@ -1009,7 +1009,6 @@ Partial Public Class Fits_Ulb
                                                 totalActual = myReader.Item("Total") * sign
                                                 itemCount = myReader.Item("ItemCount")
                                                 If totalActual < 0 Then
-                                                    totalActual = -totalActual
                                                     itemCount = -itemCount
                                                 End If
                                                 btw = myReader.Item("BTW")
@@ -1061,7 +1060,6 @@ Partial Public Class Fits_Ulb
                                                 totalActual = myReader.Item("Price") * sign
                                                 itemCount = 1
                                                 If totalActual < 0 Then
-                                                    totalActual = -totalActual
                                                     itemCount = -itemCount
                                                 End If
                                                 btw = myReader.Item("BTW")
@@ -1113,7 +1111,6 @@ Partial Public Class Fits_Ulb
                                                 totalActual = myReader.Item("SubTotal") * sign
                                                 itemCount = 1
                                                 If totalActual < 0 Then
-                                                    totalActual = -totalActual
                                                     itemCount = -itemCount
                                                 End If
                                                 btw = myReader.Item("BTW")
@@ -1166,7 +1163,6 @@ Partial Public Class Fits_Ulb
                                                 totalActual = myReader.Item("PrePayAmount") * sign
                                                 itemCount = 1
                                                 If totalActual < 0 Then
-                                                    totalActual = -totalActual
                                                     itemCount = -itemCount
                                                 End If
                                                 btw = myReader.Item("BTW")

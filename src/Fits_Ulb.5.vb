@@ -561,8 +561,8 @@ Partial Public Class Fits_Ulb
                                                     ls.Add(New TaxRecord With {
                                                                   .ID = cnt,
                                                                   .BTW = TaxPercentage,
-                                                                  .Inclusive = Amount,
-                                                                  .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
+                                                                  .Inclusive = SubTotal,
+                                                                  .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                                          })
                                                     .ID = cnt
                                                     .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
@@ -631,8 +631,8 @@ Partial Public Class Fits_Ulb
                                                     ls.Add(New TaxRecord With {
                                                                             .ID = cnt,
                                                                             .BTW = TaxPercentage,
-                                                                            .Inclusive = Amount,
-                                                                            .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
+                                                                            .Inclusive = SubTotal,
+                                                                            .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                              })
 
                                                     .ID = cnt
@@ -711,8 +711,8 @@ Partial Public Class Fits_Ulb
                                                 Count = iR("Aantal")
                                                 Amount = Price * Count
                                                 SubTotal = Amount
-                                                ' SubTotal keeps its sign for the line amount.
-                                                ' Amount is made non-negative for the tax record,
+                                                ' SubTotal keeps its sign for the line amount and
+                                                ' the tax record. Amount is made non-negative,
                                                 ' and the sign moves to Count.
                                                 If Amount < 0 Then
                                                     Amount = -Amount
@@ -731,8 +731,8 @@ Partial Public Class Fits_Ulb
                                                     ls.Add(New TaxRecord With {
                                                                     .ID = cnt,
                                                                     .BTW = TaxPercentage,
-                                                                    .Inclusive = Amount,
-                                                                    .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
+                                                                    .Inclusive = SubTotal,
+                                                                    .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                      })
 
                                                     .Item = New UblSharp.CommonAggregateComponents.ItemType
@@ -1048,8 +1048,8 @@ Partial Public Class Fits_Ulb
                                                         ls.Add(New TaxRecord With {
                                                                                 .ID = cnt,
                                                                                 .BTW = TaxPercentage,
-                                                                                .Inclusive = Amount,
-                                                                                .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
+                                                                                .Inclusive = SubTotal,
+                                                                                .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                  })
 
                                                         .ID = cnt
@@ -1117,8 +1117,8 @@ Partial Public Class Fits_Ulb
                                                         ls.Add(New TaxRecord With {
                                                                                 .ID = cnt,
                                                                                 .BTW = TaxPercentage,
-                                                                                .Inclusive = Amount,
-                                                                                .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
+                                                                                .Inclusive = SubTotal,
+                                                                                .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                  })
 
                                                         .ID = cnt
@@ -1187,8 +1187,8 @@ Partial Public Class Fits_Ulb
                                                         ls.Add(New TaxRecord With {
                                                                                 .ID = cnt,
                                                                                 .BTW = TaxPercentage,
-                                                                                .Inclusive = Amount,
-                                                                                .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
+                                                                                .Inclusive = SubTotal,
+                                                                                .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                  })
 
                                                         .ID = cnt
@@ -1260,11 +1260,8 @@ Partial Public Class Fits_Ulb
 
             For Each taxRec In ls
                 If taxRec.Exclusive <> taxRec.ExclusiveOld Then ' verwerk niet met 2 decimalen, maar zoek exacte enigste factuur regel met De-BTW
-                    ' The changed line is found by its old amount, not by ID: Find returns the
-                    ' first line whose LineExtensionAmount equals ExclusiveOld. If no line
-                    ' matches, rege is Nothing and the next statement throws. No Try surrounds
-                    ' this loop.
-                    Dim rege = doc.CreditNoteLine.Find(Function(rl) rl.LineExtensionAmount = taxRec.ExclusiveOld)
+                    ' The changed line is found by its ID, which its record shares.
+                    Dim rege = doc.CreditNoteLine.Find(Function(rl) rl.ID = taxRec.ID)
                     ' The new net amount is formatted to two decimals before it is stored, as the
                     ' line amounts were when they were first written.
                     rege.LineExtensionAmount.Value = CDec(taxRec.Exclusive.ToString("n2"))

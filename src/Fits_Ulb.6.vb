@@ -60,7 +60,7 @@ Partial Public Class Fits_Ulb
         ns.AddNamespace("cbc", "urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2")
         ns.AddNamespace("cac", "urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2")
 
-        Dim allowanceCharges As XmlNodeList = xmlDoc.ChildNodes(1).SelectNodes("cac:InvoiceLine/cac:Price/cac:AllowanceCharge", ns)
+        Dim allowanceCharges As XmlNodeList = xmlDoc.ChildNodes(1).SelectNodes("cac:CreditNoteLine/cac:Price/cac:AllowanceCharge", ns)
         For Each allowanceCharge As XmlNode In allowanceCharges
             allowanceCharge.RemoveChild(allowanceCharge.SelectSingleNode("cbc:BaseAmount", ns))
         Next

@@ -166,7 +166,7 @@ FROM [dbo].[Reg] ORDER BY [id] DESC;"
                                 _MF_Settings.SchemeID = myreader.Item("SchemeID")
                                 _MF_Settings.Identification = myreader.Item("Identification")
                                 _MF_Settings.RegistrationName = myreader.Item("RegistrationName")
-                                _MF_Settings.Kvk = myreader.Item("Kvk")
+                                _MF_Settings.Kvk = Convert.ToString(myreader.Item("Kvk"))
 
                                 Debug.Print(_MF_Settings.Postcode)
                                 Debug.Print(_MF_Settings.Stad)
@@ -256,7 +256,7 @@ FROM [dbo].[Reg] ORDER BY [id] DESC;"
                                 _MF_Settings.SchemeID = myreader.Item("SchemeID")
                                 _MF_Settings.Identification = myreader.Item("Identification")
                                 _MF_Settings.RegistrationName = myreader.Item("RegistrationName")
-                                _MF_Settings.Kvk = myreader.Item("Kvk")
+                                _MF_Settings.Kvk = Convert.ToString(myreader.Item("Kvk"))
                                 Debug.Print(_MF_Settings.Postcode)
                                 Debug.Print(_MF_Settings.Stad)
                             Loop

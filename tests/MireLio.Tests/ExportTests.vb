@@ -84,6 +84,29 @@ Public Class ExportTests
     End Sub
 
     <Fact>
+    Public Sub Export_KeepsTheSignOfACreditedNotesLinesOnTheInvoice()
+        Assert.Equal(0, _standIns.Export(2003, False))
+        Dim invoice = Exported("INV00002003.xml")
+        Assert.Equal({"1", "-2", "-1", "-1", "-1"}, Amounts(Lines(invoice), "InvoicedQuantity"))
+        Assert.Equal({"247.94", "-24.79", "-66.12", "-12.40", "-47.17"}, Amounts(Lines(invoice), "LineExtensionAmount"))
+        Assert.Equal("125.00", Value(invoice, "cac:LegalMonetaryTotal/cbc:TaxInclusiveAmount"))
+    End Sub
+
+    <Fact>
+    Public Sub Export_CountsANegativeCreditNoteLineWithItsSign()
+        Assert.Equal(0, _standIns.Export(1008, False))
+        Dim creditNote = Exported("CN00001008.xml")
+        Assert.Equal({"150.94", "-9.43"}, Amounts(Lines(creditNote), "LineExtensionAmount"))
+        Assert.Equal("150.00", Value(creditNote, "cac:LegalMonetaryTotal/cbc:TaxInclusiveAmount"))
+    End Sub
+
+    <Fact>
+    Public Sub Export_PutsTheCreditNotesRoundingCentOnALineOfItsRate()
+        Assert.Equal(0, _standIns.Export(1009, False))
+        Assert.Equal({"8.26", "8.27", "8.26", "8.26"}, Amounts(Lines(Exported("CN00001009.xml")), "LineExtensionAmount"))
+    End Sub
+
+    <Fact>
     Public Sub Export_WritesANegativeDocumentAsCreditNote()
         Assert.Equal(0, _standIns.Export(1004, False))
         Assert.Equal("381", Value(Exported("CN00001004.xml"), "cbc:CreditNoteTypeCode"))

@@ -12,7 +12,7 @@ Partial Public Class Fits_Ulb
 #Region "Invoices"
     ''' <summary>
     ''' Builds and writes one UBL invoice. Returns 1 when a database read fails, 2 when the XML
-    ''' cannot be written, and 0 otherwise. Zero is also returned after UBLError(1) when the PDF
+    ''' cannot be written, and 0 otherwise. One is also returned after UBLError(1) when the PDF
     ''' cannot be attached, and in that case no lines are built and no file is written.
     ''' IsInternalExport chooses one line per account number instead of the order, note and rental
     ''' lines.
@@ -90,9 +90,9 @@ Partial Public Class Fits_Ulb
             .Party.PostalAddress.StreetName = _MF_Settings.Adres
             .Party.PostalAddress.PostalZone = _MF_Settings.Postcode
             .Party.PostalAddress.CityName = _MF_Settings.Stad
-            ' The supplier country is always written as BE, whatever _MF_Settings.Country holds.
+            ' The supplier country is the company's VAT country from the settings.
             .Party.PostalAddress.Country = New CountryType() With {
-                .IdentificationCode = "BE"
+                .IdentificationCode = _MF_Settings.Country
             }
             .Party.PostalAddress.Country.IdentificationCode.listID = "ISO3166-1:Alpha2"
 
@@ -229,11 +229,11 @@ Partial Public Class Fits_Ulb
         With invoice.PaymentMeans(0)
             .PaymentMeansCode = New CodeType With {.listID = "UNCL4461", .Value = 31}
 
-            ' _DueDate is nullable; an empty one boxes to Nothing. When a due date exists, the
-            ' payment due date written is the export day, not _DueDate.
+            ' _DueDate is nullable; an empty one boxes to Nothing. When a due date exists, it is
+            ' written as the payment due date.
             If Not IsNothing(_DueDate) Then
 
-                .PaymentDueDate = Today
+                .PaymentDueDate = _DueDate.Value
             End If
             .PaymentChannelCode = "IBAN"
             ' A payment ID is written only when _OGM is non-empty.
@@ -293,6 +293,7 @@ Partial Public Class Fits_Ulb
                 ' Any database failure stops the export before lines are built: UBLError 99 is
                 ' raised and 1 is returned, and no file is written.
                 RaiseEvent UBLError(99, ex.Message & vbCrLf & ex.StackTrace)
+                Thread.CurrentThread.CurrentCulture = myCulture
                 Return 1
             End Try
         End Using
@@ -336,7 +337,8 @@ Partial Public Class Fits_Ulb
                 End With
             Catch ex As Exception
                 RaiseEvent UBLError(1, ex.Message)
-                Return 0
+                Thread.CurrentThread.CurrentCulture = myCulture
+                Return 1
             End Try
         End If
 
@@ -434,6 +436,7 @@ Partial Public Class Fits_Ulb
                     End With
                 Catch ex As Exception
                     RaiseEvent UBLError(99, ex.Message & vbCrLf & ex.StackTrace)
+                    Thread.CurrentThread.CurrentCulture = myCulture
                     Return 1
                 End Try
             End Using
@@ -594,9 +597,9 @@ Partial Public Class Fits_Ulb
                                             invoiceLine.Item = New ItemType()
                                             With invoiceLine.Item
                                                 .Description = New List(Of TextType) From {New TextType()}
-                                                ' "hh" is the 12-hour clock, so a 14:30 start prints
-                                                ' as 02:30. MM/dd/yyyy puts the month first.
-                                                .Description(0).Value = $"{itemCount}  {myReader.Item("RentalItemName")} {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):hh:mm}-{myReader.Item("TimeTo"):hh:mm}"
+                                                ' "HH" is the 24-hour clock, so a 14:30 start prints
+                                                ' as 14:30. MM/dd/yyyy puts the month first.
+                                                .Description(0).Value = $"{itemCount}  {myReader.Item("RentalItemName")} {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):HH:mm}-{myReader.Item("TimeTo"):HH:mm}"
                                                 .Name = $" {myReader.Item("RentalItemName")}"
                                                 .ClassifiedTaxCategory = New List(Of TaxCategoryType) From {New TaxCategoryType}
 
@@ -650,7 +653,7 @@ Partial Public Class Fits_Ulb
                                             invoiceLine.Item = New ItemType()
                                             With invoiceLine.Item
                                                 .Description = New List(Of TextType) From {New TextType()}
-                                                .Description(0).Value = $"{myReader.Item("RoomName")} ({myReader.Item("Persons")}p) {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):hh:mm}-{myReader.Item("TimeTo"):hh:mm}"
+                                                .Description(0).Value = $"{myReader.Item("RoomName")} ({myReader.Item("Persons")}p) {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):HH:mm}-{myReader.Item("TimeTo"):HH:mm}"
                                                 .Name = $"{myReader.Item("RoomName")}"
                                                 .ClassifiedTaxCategory = New List(Of TaxCategoryType) From {New TaxCategoryType}
 
@@ -1026,7 +1029,7 @@ Partial Public Class Fits_Ulb
                                                 invoiceLine.Item = New ItemType()
                                                 With invoiceLine.Item
                                                     .Description = New List(Of TextType) From {New TextType()}
-                                                    .Description(0).Value = $"{itemCount}  {myReader.Item("RentalItemName")} {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):hh:mm}-{myReader.Item("TimeTo"):hh:mm}"
+                                                    .Description(0).Value = $"{itemCount}  {myReader.Item("RentalItemName")} {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):HH:mm}-{myReader.Item("TimeTo"):HH:mm}"
                                                     .Name = $"{myReader.Item("RentalItemName").ToString()}"
                                                     .ClassifiedTaxCategory = New List(Of TaxCategoryType) From {New TaxCategoryType}
 
@@ -1077,7 +1080,7 @@ Partial Public Class Fits_Ulb
                                                 invoiceLine.Item = New ItemType()
                                                 With invoiceLine.Item
                                                     .Description = New List(Of TextType) From {New TextType()}
-                                                    .Description(0).Value = $"{myReader.Item("RoomName")} ({myReader.Item("Persons")}p) {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):hh:mm}-{myReader.Item("TimeTo"):hh:mm}"
+                                                    .Description(0).Value = $"{myReader.Item("RoomName")} ({myReader.Item("Persons")}p) {myReader.Item("TimeFrom"):MM/dd/yyyy} {myReader.Item("TimeFrom"):HH:mm}-{myReader.Item("TimeTo"):HH:mm}"
                                                     .Name = $"{myReader.Item("RoomName").ToString()}"
                                                     .ClassifiedTaxCategory = New List(Of TaxCategoryType) From {New TaxCategoryType}
 
@@ -1217,6 +1220,7 @@ Partial Public Class Fits_Ulb
                 Catch ex As Exception
 
                     RaiseEvent UBLError(99, ex.Message & vbCrLf & ex.StackTrace)
+                    Thread.CurrentThread.CurrentCulture = myCulture
                     Return 1
                 End Try
             End Using
@@ -1363,8 +1367,7 @@ Partial Public Class Fits_Ulb
         End If
 
         Try
-            ' Restores the culture saved on entry. Only this path reaches it; the returns before
-            ' it exit with the thread still on the invariant culture.
+            ' Restores the culture saved on entry, as each return before it does.
             Thread.CurrentThread.CurrentCulture = myCulture
             Dim xmlString As String = ConvertToXml(invoice)
             ' The file name is the prefix plus an eight-digit invoice number, e.g. 1234 gives

@@ -14,9 +14,9 @@ Partial Public Class Fits_Ulb
         Resultaat = (New String(nieuw.ToArray())).ToUpper()
         ' Nothing equals "" in VB, so a missing country code adds nothing.
         If Code10 <> "" Then
-            ' InStr gives 0 only when Code10 appears nowhere, so a match anywhere, not just at the
-            ' start, skips the prefix.
-            If InStr(Resultaat, Code10) = 0 Then
+            ' InStr gives 1 only when Code10 stands at the start; anywhere else the prefix is
+            ' still added.
+            If InStr(Resultaat, Code10) <> 1 Then
                 Resultaat = Code10 + Resultaat
             End If
         End If

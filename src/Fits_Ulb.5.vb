@@ -10,8 +10,8 @@ Partial Public Class Fits_Ulb
     ''' Builds the credit note from the instance's fields (FactuurNr, _FactDate, _MF_Settings,
     ''' _CustHeader and others) and writes it to _ResultPath. Returns 0 when the file is written, 1
     ''' when reading lines from the database fails, and 2 when serializing or writing fails. A
-    ''' failed PDF read also returns 0, but it stops before any line or file is made. In that case
-    ''' the UBLError event with code 1 is the only sign. IsInternalExport selects one line per
+    ''' failed PDF read also returns 1, and it stops before any line or file is made, after the
+    ''' UBLError event with code 1. IsInternalExport selects one line per
     ''' account number; otherwise the lines come from the invoice and its notes.
     ''' </summary>
     Private Function ExportCreditNote(ByVal IsInternalExport As Boolean) As Integer
@@ -91,9 +91,9 @@ Partial Public Class Fits_Ulb
                 .Party.PostalAddress.StreetName = _MF_Settings.Adres
                 .Party.PostalAddress.PostalZone = _MF_Settings.Postcode
                 .Party.PostalAddress.CityName = _MF_Settings.Stad
-                ' The supplier country code is always "BE", whatever _MF_Settings.Country holds.
-                ' That setting only steers the endpoint scheme above.
-                .Party.PostalAddress.Country = New CommonAggregateComponents.CountryType With {.IdentificationCode = "BE"}
+                ' The supplier country code is the company's VAT country from the settings,
+                ' which also steers the endpoint scheme above.
+                .Party.PostalAddress.Country = New CommonAggregateComponents.CountryType With {.IdentificationCode = _MF_Settings.Country}
                 .Party.PostalAddress.Country.IdentificationCode.listID = "ISO3166-1:Alpha2"
                 .Party.PartyTaxScheme = ({New CommonAggregateComponents.PartyTaxSchemeType}).ToList
                 With .Party.PartyTaxScheme(0)
@@ -246,9 +246,10 @@ Partial Public Class Fits_Ulb
                     End With
                 Catch ex As Exception
                     ' A failed read stops the whole export with error code 1, writes no XML, and
-                    ' still returns 0.
+                    ' returns 1.
                     RaiseEvent UBLError(1, ex.Message)
-                    Return 0
+                    Threading.Thread.CurrentThread.CurrentCulture = OriginalCulture
+                    Return 1
                 End Try
             End If
 
@@ -377,6 +378,7 @@ Partial Public Class Fits_Ulb
 
                     Catch ex As Exception
                         RaiseEvent UBLError(99, ex.Message & vbCrLf & ex.StackTrace)
+                        Threading.Thread.CurrentThread.CurrentCulture = OriginalCulture
                         Return 1
                     End Try
 
@@ -575,9 +577,9 @@ Partial Public Class Fits_Ulb
                                                     With .Item
                                                         .Description = ({New UnqualifiedDataTypes.TextType}).ToList
                                                         ' TimeFrom supplies both the date ({2}) and the
-                                                        ' start time ({3}). "hh" is the 12-hour clock
-                                                        ' without AM/PM, so 14:30 prints as 02:30.
-                                                        .Description(0).Value = String.Format("{0}  {1} {2:MM/dd/yyyy} {3:hh:mm}-{4:hh:mm}", Count, iR("RentalItemName"),
+                                                        ' start time ({3}). "HH" is the 24-hour clock,
+                                                        ' so 14:30 prints as 14:30.
+                                                        .Description(0).Value = String.Format("{0}  {1} {2:MM/dd/yyyy} {3:HH:mm}-{4:HH:mm}", Count, iR("RentalItemName"),
                                                                                                iR("TimeFrom"), iR("TimeFrom"), iR("TimeTo"))
                                                         .Name = String.Format("{0}", iR("RentalItemName").ToString())
 
@@ -645,7 +647,7 @@ Partial Public Class Fits_Ulb
 
                                                     With .Item
                                                         .Description = ({New UnqualifiedDataTypes.TextType}).ToList
-                                                        .Description(0).Value = String.Format("{0} ({1}p) {2:MM/dd/yyyy} {3:hh:mm}-{4:hh:mm}", iR("RoomName"), iR("Persons"),
+                                                        .Description(0).Value = String.Format("{0} ({1}p) {2:MM/dd/yyyy} {3:HH:mm}-{4:HH:mm}", iR("RoomName"), iR("Persons"),
                                                                                 iR("TimeFrom"), iR("TimeFrom"), iR("TimeTo"))
                                                         .Name = String.Format("{0}", iR("RoomName").ToString())
 
@@ -1062,7 +1064,7 @@ Partial Public Class Fits_Ulb
 
                                                         With .Item
                                                             .Description = ({New UnqualifiedDataTypes.TextType}).ToList
-                                                            .Description(0).Value = String.Format("{0}  {1} {2:MM/dd/yyyy} {3:hh:mm}-{4:hh:mm}", Count, iR("RentalItemName"),
+                                                            .Description(0).Value = String.Format("{0}  {1} {2:MM/dd/yyyy} {3:HH:mm}-{4:HH:mm}", Count, iR("RentalItemName"),
                                                                                                      iR("TimeFrom"), iR("TimeFrom"), iR("TimeTo"))
                                                             .Name = String.Format("{0}", iR("RentalItemName").ToString())
 
@@ -1131,7 +1133,7 @@ Partial Public Class Fits_Ulb
 
                                                         With .Item
                                                             .Description = ({New UnqualifiedDataTypes.TextType}).ToList
-                                                            .Description(0).Value = String.Format("{0} ({1}p) {2:MM/dd/yyyy} {3:hh:mm}-{4:hh:mm}", iR("RoomName"), iR("Persons"),
+                                                            .Description(0).Value = String.Format("{0} ({1}p) {2:MM/dd/yyyy} {3:HH:mm}-{4:HH:mm}", iR("RoomName"), iR("Persons"),
                                                                                     iR("TimeFrom"), iR("TimeFrom"), iR("TimeTo"))
                                                             .Name = String.Format("{0}", iR("RoomName").ToString())
 
@@ -1240,6 +1242,7 @@ Partial Public Class Fits_Ulb
 
                     Catch ex As Exception
                         RaiseEvent UBLError(99, ex.Message & vbCrLf & ex.StackTrace)
+                        Threading.Thread.CurrentThread.CurrentCulture = OriginalCulture
                         Return 1
                     End Try
                 End Using ' - Retrieve list of Notes

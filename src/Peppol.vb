@@ -40,6 +40,7 @@ Public Class Peppol
     ''' _LstErrMsg and Nothing is returned instead of a task.
     ''' </summary>
     Private Function PostAsync(Of T)(endpoint As String, request As Object) As Task(Of T)
+        _LstErrMsg = String.Empty
         Dim responseTask As Task(Of HttpResponseMessage) = _httpClient.PostAsync(endpoint, New StringContent(JsonSerializer.Serialize(request), Encoding.UTF8, "application/json"))
         Try
             Dim j As Task(Of String) = responseTask.Result.Content.ReadAsStringAsync()

@@ -540,14 +540,14 @@ Partial Public Class Fits_Ulb
                                         Loop
                                     End If
 
-                                    ' Second result set: rental items. Count is ItemCount with the
-                                    ' invoice sign applied.
+                                    ' Second result set: rental items. Count is ItemCount, and takes
+                                    ' the sign of the total with the invoice sign applied.
                                     If iR.NextResult Then
 
 
                                         If iR.HasRows Then
                                             Do While iR.Read
-                                                Count = iR("ItemCount") * NoteListEn
+                                                Count = iR("ItemCount")
                                                 Amount = iR("Total") * NoteListEn
                                                 SubTotal = Amount
                                                 If Amount < 0 Then
@@ -610,14 +610,14 @@ Partial Public Class Fits_Ulb
                                             Loop
                                         End If
                                     End If
-                                    ' Third result set: rooms, one unit per booking. Count carries
-                                    ' only the invoice sign.
+                                    ' Third result set: rooms, one unit per booking. Count takes
+                                    ' the sign of the price with the invoice sign applied.
                                     If iR.NextResult Then
                                         If iR.HasRows Then
                                             Do While iR.Read
-                                                Count = 1 * NoteListEn
+                                                Count = 1
 
-                                                Amount = iR("Price") * Count
+                                                Amount = iR("Price") * NoteListEn
                                                 SubTotal = Amount
                                                 If Amount < 0 Then
                                                     Amount = -Amount

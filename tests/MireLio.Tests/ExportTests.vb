@@ -79,6 +79,7 @@ Public Class ExportTests
     Public Sub Export_CreditsTheLinesOfACreditedGroupInvoice()
         Assert.Equal(0, _standIns.Export(2002, False))
         Dim creditNote = Exported("CN00002002.xml")
+        Assert.Equal({"2", "1"}, Amounts(Lines(creditNote), "CreditedQuantity"))
         Assert.Equal({"49.59", "206.61"}, Amounts(Lines(creditNote), "LineExtensionAmount"))
         Assert.Equal("310.00", Value(creditNote, "cac:LegalMonetaryTotal/cbc:TaxInclusiveAmount"))
     End Sub

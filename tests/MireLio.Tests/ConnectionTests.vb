@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Security.Cryptography
 Imports System.Text
 
@@ -58,19 +57,14 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub MyConnection_ConnectsWithoutTheHotelsKvk()
-        Using connection As New SqlConnection($"Server={_standIns.Server};Database=Hotel;User Id={StandIns.User};Password={StandIns.Password}")
-            connection.Open()
-            Dim command As New SqlCommand("update tblHotelIDs set kvk = null", connection)
-            command.ExecuteNonQuery()
-            Try
-                Assert.True(NewFits().MyConnection_1(_standIns.Server, "Hotel", StandIns.User, StandIns.Password))
-                Assert.True(NewFits().MyConnection(_standIns.Server, "Hotel", StandIns.User, Encrypted(StandIns.Password)))
-                Assert.Empty(_errors)
-            Finally
-                command.CommandText = "update tblHotelIDs set kvk = '12345678'"
-                command.ExecuteNonQuery()
-            End Try
-        End Using
+        _standIns.Execute("update tblHotelIDs set kvk = null")
+        Try
+            Assert.True(NewFits().MyConnection_1(_standIns.Server, "Hotel", StandIns.User, StandIns.Password))
+            Assert.True(NewFits().MyConnection(_standIns.Server, "Hotel", StandIns.User, Encrypted(StandIns.Password)))
+            Assert.Empty(_errors)
+        Finally
+            _standIns.Execute("update tblHotelIDs set kvk = '12345678'")
+        End Try
     End Sub
 
     <Fact>

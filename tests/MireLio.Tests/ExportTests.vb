@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 Public Class ExportTests
     Implements IClassFixture(Of StandIns)
 
@@ -160,18 +158,13 @@ Public Class ExportTests
         Assert.Equal("0208:", Endpoint(Exported("INV00001006.xml").Element(Cac + "AccountingCustomerParty")))
         Assert.Equal("0208:0123456789", Endpoint(Exported("INV00001006.xml").Element(Cac + "AccountingSupplierParty")))
 
-        Using connection As New SqlConnection($"Server={_standIns.Server};Database=Hotel;User Id={StandIns.User};Password={StandIns.Password}")
-            connection.Open()
-            Dim command As New SqlCommand("update tblParams set Value = case Name when 'PeppolSchemeID' then '9925' else 'BE0123456789' end where Name in ('PeppolSchemeID', 'PeppolIdentification')", connection)
-            command.ExecuteNonQuery()
-            Try
-                Assert.Equal(0, _standIns.Export(1006, False))
-                Assert.Equal("9925:BE0123456789", Endpoint(Exported("INV00001006.xml").Element(Cac + "AccountingSupplierParty")))
-            Finally
-                command.CommandText = "update tblParams set Value = '' where Name in ('PeppolSchemeID', 'PeppolIdentification')"
-                command.ExecuteNonQuery()
-            End Try
-        End Using
+        _standIns.Execute("update tblParams set Value = case Name when 'PeppolSchemeID' then '9925' else 'BE0123456789' end where Name in ('PeppolSchemeID', 'PeppolIdentification')")
+        Try
+            Assert.Equal(0, _standIns.Export(1006, False))
+            Assert.Equal("9925:BE0123456789", Endpoint(Exported("INV00001006.xml").Element(Cac + "AccountingSupplierParty")))
+        Finally
+            _standIns.Execute("update tblParams set Value = '' where Name in ('PeppolSchemeID', 'PeppolIdentification')")
+        End Try
     End Sub
 
     <Fact>

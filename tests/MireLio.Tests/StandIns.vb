@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.Diagnostics
 Imports System.Net
 Imports System.Net.Sockets
@@ -56,6 +57,16 @@ Public Class StandIns
         Assert.True(fits.MyConnection_1(Server, "Hotel", User, Password))
         Return fits
     End Function
+
+    ''' <summary>
+    ''' Runs one statement on the SQL Server stand-in's database.
+    ''' </summary>
+    Public Sub Execute(statement As String)
+        Using connection As New SqlConnection($"Server={Server};Database=Hotel;User Id={User};Password={Password}")
+            connection.Open()
+            Call New SqlCommand(statement, connection).ExecuteNonQuery()
+        End Using
+    End Sub
 
     ''' <summary>
     ''' Exports one document as the hotel program does and returns Export's result.

@@ -2,11 +2,6 @@ Imports System.Net.Http
 Imports System.Runtime.InteropServices
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
-Partial Public Class Fits_Ulb
-
-
-End Class
-
 <ComVisible(True)>
 <ClassInterface(ClassInterfaceType.AutoDual)>
 <GuidAttribute("B2C3D4E5-F6A7-8901-BCDE-F12345678901")>

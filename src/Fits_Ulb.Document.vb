@@ -1,10 +1,7 @@
 Imports UblSharp
-Imports UblSharp.cac
-Imports UblSharp.cbc
 Imports System.Data.SqlClient
 
 Partial Public Class Fits_Ulb
-    Implements IDisposable
 
     Public Property FactuurNr() As Integer
         Get

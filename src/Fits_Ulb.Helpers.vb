@@ -7,7 +7,6 @@ Imports UblSharp
 Imports UblSharp.CommonAggregateComponents
 
 Partial Public Class Fits_Ulb
-    Implements IDisposable
 
     Public Delegate Sub UBLErrorEventHandler(Number As Integer, Message As String)
 

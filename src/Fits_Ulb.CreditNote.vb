@@ -254,13 +254,14 @@ Partial Public Class Fits_Ulb
             End If
 
 
-            ' ls holds one TaxRecord per credit line, with the same ID as that line. RecalcBTW,
-            ' the VAT subtotals and the document totals are computed from these records, not from
-            ' the lines.
-            Dim ls As New List(Of TaxRecord)
-            ' cnt numbers the lines from 1 and is shared by every source below. Line IDs therefore
-            ' stay unique and without gaps across invoice lines, note lines and arrangement parts.
-            Dim cnt As Integer = 1
+            ' taxRecords holds one TaxRecord per credit line, with the same ID as that line.
+            ' RecalcBTW, the VAT subtotals and the document totals are computed from these records,
+            ' not from the lines.
+            Dim taxRecords As New List(Of TaxRecord)
+            ' lineId numbers the lines from 1 and is shared by every source below. Line IDs
+            ' therefore stay unique and without gaps across invoice lines, note lines and
+            ' arrangement parts.
+            Dim lineId As Integer = 1
             ' Internal export: one line per account number from Acc_UBL_RekNum. Each line has
             ' quantity 1 and carries that account's VAT-inclusive SubTotal.
             If IsInternalExport Then
@@ -297,7 +298,7 @@ Partial Public Class Fits_Ulb
                                         Dim cl As New UblSharp.CommonAggregateComponents.CreditNoteLineType()
 
                                         With cl
-                                            .ID = cnt
+                                            .ID = lineId
                                             .CreditedQuantity = New UnqualifiedDataTypes.QuantityType
                                             .CreditedQuantity.unitCode = "H87" '<unitCode listID="UNECERec20" listAgencyID="6">H87</unitCode>
                                             .CreditedQuantity.Value = 1
@@ -313,10 +314,10 @@ Partial Public Class Fits_Ulb
 
                                             ' ExclusiveOld repeats the line's division in Double.
                                             ' It must round to the same value as the line amount,
-                                            ' because the adjustment loop after RecalcBTW finds
-                                            ' the line by that amount.
-                                            ls.Add(New TaxRecord With {
-                                                                    .ID = cnt,
+                                            ' because the adjustment loop after RecalcBTW
+                                            ' rewrites a line only where Exclusive differs from it.
+                                            taxRecords.Add(New TaxRecord With {
+                                                                    .ID = lineId,
                                                                     .BTW = TaxPercentage,
                                                                     .Inclusive = SubTotal,
                                                                     .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
@@ -369,7 +370,7 @@ Partial Public Class Fits_Ulb
 
                                         doc.CreditNoteLine.Add(cl)
 
-                                        cnt += 1
+                                        lineId += 1
                                     End While
                                 End If
                             End Using
@@ -401,9 +402,9 @@ Partial Public Class Fits_Ulb
 
                 ' Invoice ID returned by the procedure. A value of 0 means there is no invoice,
                 ' and only note lines are exported.
-                Dim NoteListUse As Integer
+                Dim InvoiceID As Integer
                 ' Sign multiplier applied to every invoice quantity.
-                Dim NoteListEn As Integer
+                Dim InvoiceSign As Integer
 
                 Dim NoteList As New List(Of NoteListItem)
                 Dim NoteSign As Integer
@@ -444,19 +445,19 @@ Partial Public Class Fits_Ulb
                             ' the Using block above; inside it the values would not yet be there.
                             ' A DBNull output makes the conversion throw, which the Catch reports
                             ' as error 99.
-                            NoteListUse = CType(.Parameters("@InvoiceID").Value, Integer)
+                            InvoiceID = CType(.Parameters("@InvoiceID").Value, Integer)
                             ' A credited invoice keeps its quantities as they are (multiplier 1).
                             ' Otherwise the sign returned in @InvoiceSign is applied, so -1 turns
                             ' every invoice quantity around.
                             If _IsCreditedInvoice Then
-                                NoteListEn = 1
+                                InvoiceSign = 1
                             Else
-                                NoteListEn = CType(.Parameters("@InvoiceSign").Value, Integer)
+                                InvoiceSign = CType(.Parameters("@InvoiceSign").Value, Integer)
                             End If
 
                         End With
 
-                        If NoteListUse <> 0 Then ' an Invoice
+                        If InvoiceID <> 0 Then ' an Invoice
                             With cmdSelect
                                 .Parameters.Clear()
                                 .Connection = localSqlConnection
@@ -467,7 +468,7 @@ Partial Public Class Fits_Ulb
                                 ' procedure returns them.
                                 .CommandText = "dbo.Acc_UBL_InvoiceLines" 'Accounting po
                                 .Parameters.Add("@pInvoiceID", SqlDbType.Int)
-                                .Parameters("@pInvoiceID").Value = NoteListUse
+                                .Parameters("@pInvoiceID").Value = InvoiceID
 
                                 Using iR As SqlDataReader = .ExecuteReader
                                     If iR.HasRows Then
@@ -476,7 +477,7 @@ Partial Public Class Fits_Ulb
                                             ' Count is an Integer, so the conversion rounds a
                                             ' fractional Aantal to a whole number using banker's
                                             ' rounding: 2.5 becomes 2.
-                                            Count = iR("Aantal") * NoteListEn
+                                            Count = iR("Aantal") * InvoiceSign
                                             SubTotal = CDec(Price) * CDec(Count)
                                             ' A negative price moves its sign to the quantity.
                                             ' Price -10 with quantity 2 becomes price 10 with
@@ -495,13 +496,13 @@ Partial Public Class Fits_Ulb
                                                 .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                                .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                }
-                                                ls.Add(New TaxRecord With {
-                                                                    .ID = cnt,
+                                                taxRecords.Add(New TaxRecord With {
+                                                                    .ID = lineId,
                                                                     .BTW = TaxPercentage,
                                                                     .Inclusive = Amount,
                                                                     .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                      })
-                                                .ID = cnt
+                                                .ID = lineId
                                                 .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                     .unitCode = "H87",
                                                                     .Value = Count
@@ -535,7 +536,7 @@ Partial Public Class Fits_Ulb
 
 
                                             doc.CreditNoteLine.Add(cl)
-                                            cnt += 1
+                                            lineId += 1
 
                                         Loop
                                     End If
@@ -548,7 +549,7 @@ Partial Public Class Fits_Ulb
                                         If iR.HasRows Then
                                             Do While iR.Read
                                                 Count = iR("ItemCount")
-                                                Amount = iR("Total") * NoteListEn
+                                                Amount = iR("Total") * InvoiceSign
                                                 SubTotal = Amount
                                                 If Amount < 0 Then
                                                     Amount = -Amount
@@ -560,13 +561,13 @@ Partial Public Class Fits_Ulb
                                                     .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                        .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                        }
-                                                    ls.Add(New TaxRecord With {
-                                                                  .ID = cnt,
+                                                    taxRecords.Add(New TaxRecord With {
+                                                                  .ID = lineId,
                                                                   .BTW = TaxPercentage,
                                                                   .Inclusive = SubTotal,
                                                                   .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                                          })
-                                                    .ID = cnt
+                                                    .ID = lineId
                                                     .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                         .unitCode = "H87",
                                                                         .Value = Count
@@ -604,7 +605,7 @@ Partial Public Class Fits_Ulb
                                                     End With
 
                                                     doc.CreditNoteLine.Add(cl)
-                                                    cnt += 1
+                                                    lineId += 1
 
                                                 End With
                                             Loop
@@ -617,7 +618,7 @@ Partial Public Class Fits_Ulb
                                             Do While iR.Read
                                                 Count = 1
 
-                                                Amount = iR("Price") * NoteListEn
+                                                Amount = iR("Price") * InvoiceSign
                                                 SubTotal = Amount
                                                 If Amount < 0 Then
                                                     Amount = -Amount
@@ -630,14 +631,14 @@ Partial Public Class Fits_Ulb
                                                                               .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                               }
 
-                                                    ls.Add(New TaxRecord With {
-                                                                            .ID = cnt,
+                                                    taxRecords.Add(New TaxRecord With {
+                                                                            .ID = lineId,
                                                                             .BTW = TaxPercentage,
                                                                             .Inclusive = SubTotal,
                                                                             .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                              })
 
-                                                    .ID = cnt
+                                                    .ID = lineId
                                                     .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                                .unitCode = "H87",
                                                                                .Value = 1 * Count
@@ -672,7 +673,7 @@ Partial Public Class Fits_Ulb
 
                                                     doc.CreditNoteLine.Add(cl)
 
-                                                    cnt += 1
+                                                    lineId += 1
 
                                                 End With
                                             Loop
@@ -722,7 +723,7 @@ Partial Public Class Fits_Ulb
                                                 End If
                                                 cl = New UblSharp.CommonAggregateComponents.CreditNoteLineType
                                                 With cl
-                                                    .ID = cnt
+                                                    .ID = lineId
                                                     .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                         .unitCode = "H87",
                                                                         .Value = Count
@@ -730,8 +731,8 @@ Partial Public Class Fits_Ulb
                                                     .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                                .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                }
-                                                    ls.Add(New TaxRecord With {
-                                                                    .ID = cnt,
+                                                    taxRecords.Add(New TaxRecord With {
+                                                                    .ID = lineId,
                                                                     .BTW = TaxPercentage,
                                                                     .Inclusive = SubTotal,
                                                                     .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
@@ -774,7 +775,7 @@ Partial Public Class Fits_Ulb
                                                     End With
 
                                                     doc.CreditNoteLine.Add(cl)
-                                                    cnt += 1
+                                                    lineId += 1
 
                                                     ' arrangement lines
                                                     ArrOrdinal = iR.GetOrdinal("Arrid")
@@ -797,13 +798,13 @@ Partial Public Class Fits_Ulb
                                                                 .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                                        .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                        }
-                                                                ls.Add(New TaxRecord With {
-                                                                            .ID = cnt,
+                                                                taxRecords.Add(New TaxRecord With {
+                                                                            .ID = lineId,
                                                                             .BTW = TaxPercentage,
                                                                             .Inclusive = SubTotal,
                                                                             .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                              })
-                                                                .ID = cnt
+                                                                .ID = lineId
                                                                 .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                             .unitCode = "H87",
                                                                             .Value = Count
@@ -837,7 +838,7 @@ Partial Public Class Fits_Ulb
                                                             End With
 
                                                             doc.CreditNoteLine.Add(cl)
-                                                            cnt += 1
+                                                            lineId += 1
                                                         End If
                                                     End If
 
@@ -860,13 +861,13 @@ Partial Public Class Fits_Ulb
                                                             .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                                    .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                    }
-                                                            ls.Add(New TaxRecord With {
-                                                                        .ID = cnt,
+                                                            taxRecords.Add(New TaxRecord With {
+                                                                        .ID = lineId,
                                                                         .BTW = TaxPercentage,
                                                                         .Inclusive = SubTotal,
                                                                         .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                          })
-                                                            .ID = cnt
+                                                            .ID = lineId
                                                             .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                         .unitCode = "H87",
                                                                         .Value = Count
@@ -898,7 +899,7 @@ Partial Public Class Fits_Ulb
                                                         End With
 
                                                         doc.CreditNoteLine.Add(cl)
-                                                        cnt += 1
+                                                        lineId += 1
                                                     End If
 
                                                     PriceCOrdinal = iR.GetOrdinal("PriceC")
@@ -918,13 +919,13 @@ Partial Public Class Fits_Ulb
                                                             .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                                    .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                    }
-                                                            ls.Add(New TaxRecord With {
-                                                                        .ID = cnt,
+                                                            taxRecords.Add(New TaxRecord With {
+                                                                        .ID = lineId,
                                                                         .BTW = TaxPercentage,
                                                                         .Inclusive = SubTotal,
                                                                         .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                          })
-                                                            .ID = cnt
+                                                            .ID = lineId
                                                             .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                         .unitCode = "H87",
                                                                         .Value = Count
@@ -956,7 +957,7 @@ Partial Public Class Fits_Ulb
                                                         End With
 
                                                         doc.CreditNoteLine.Add(cl)
-                                                        cnt += 1
+                                                        lineId += 1
                                                     End If
                                                 End With
                                             Loop
@@ -983,13 +984,13 @@ Partial Public Class Fits_Ulb
                                                         .LineExtensionAmount = New UnqualifiedDataTypes.AmountType With {
                                                                    .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                    }
-                                                        ls.Add(New TaxRecord With {
-                                                                        .ID = cnt,
+                                                        taxRecords.Add(New TaxRecord With {
+                                                                        .ID = lineId,
                                                                         .BTW = TaxPercentage,
                                                                         .Inclusive = Amount,
                                                                         .ExclusiveOld = Math.Round(CDbl(Amount) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                          })
-                                                        .ID = cnt
+                                                        .ID = lineId
                                                         .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                         .unitCode = "H87",
                                                                         .Value = Count
@@ -1022,7 +1023,7 @@ Partial Public Class Fits_Ulb
                                                     End With
 
                                                     doc.CreditNoteLine.Add(cl)
-                                                    cnt += 1
+                                                    lineId += 1
 
                                                 Loop
                                             End If
@@ -1047,14 +1048,14 @@ Partial Public Class Fits_Ulb
                                                                             .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                             }
 
-                                                        ls.Add(New TaxRecord With {
-                                                                                .ID = cnt,
+                                                        taxRecords.Add(New TaxRecord With {
+                                                                                .ID = lineId,
                                                                                 .BTW = TaxPercentage,
                                                                                 .Inclusive = SubTotal,
                                                                                 .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                  })
 
-                                                        .ID = cnt
+                                                        .ID = lineId
                                                         .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                           .unitCode = "H87",
                                                                           .Value = Count
@@ -1088,7 +1089,7 @@ Partial Public Class Fits_Ulb
 
                                                         doc.CreditNoteLine.Add(cl)
 
-                                                        cnt += 1
+                                                        lineId += 1
 
                                                     End With
 
@@ -1116,14 +1117,14 @@ Partial Public Class Fits_Ulb
                                                                                   .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                                   }
 
-                                                        ls.Add(New TaxRecord With {
-                                                                                .ID = cnt,
+                                                        taxRecords.Add(New TaxRecord With {
+                                                                                .ID = lineId,
                                                                                 .BTW = TaxPercentage,
                                                                                 .Inclusive = SubTotal,
                                                                                 .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                  })
 
-                                                        .ID = cnt
+                                                        .ID = lineId
                                                         .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                                    .unitCode = "H87",
                                                                                    .Value = Count
@@ -1158,7 +1159,7 @@ Partial Public Class Fits_Ulb
 
                                                         doc.CreditNoteLine.Add(cl)
 
-                                                        cnt += 1
+                                                        lineId += 1
 
                                                     End With
                                                 Loop
@@ -1186,14 +1187,14 @@ Partial Public Class Fits_Ulb
                                                                     .currencyID = "EUR", .Value = Format(Math.Round(SubTotal / (1 + (TaxPercentage / 100)), 2), "n2")
                                                                    }
 
-                                                        ls.Add(New TaxRecord With {
-                                                                                .ID = cnt,
+                                                        taxRecords.Add(New TaxRecord With {
+                                                                                .ID = lineId,
                                                                                 .BTW = TaxPercentage,
                                                                                 .Inclusive = SubTotal,
                                                                                 .ExclusiveOld = Math.Round(CDbl(SubTotal) / (1 + CDbl(TaxPercentage) / 100), 2)
                                                                  })
 
-                                                        .ID = cnt
+                                                        .ID = lineId
                                                         .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                           .unitCode = "H87",
                                                                           .Value = Count
@@ -1227,7 +1228,7 @@ Partial Public Class Fits_Ulb
 
                                                         doc.CreditNoteLine.Add(cl)
 
-                                                        cnt += 1
+                                                        lineId += 1
 
                                                     End With
 
@@ -1250,44 +1251,44 @@ Partial Public Class Fits_Ulb
 
             ' Exclusive is not assigned anywhere in this method. The adjustment loop, the VAT
             ' subtotals and the totals below all rely on RecalcBTW having set it for every record
-            ' in ls.
-            RecalcBTW(ls)
+            ' in taxRecords.
+            RecalcBTW(taxRecords)
 
-            ' SumPdf is the VAT-inclusive total and SumExc the net total. SubAmount adds up the
+            ' SumInc is the VAT-inclusive total and SumExc the net total. SubAmount adds up the
             ' same values as SumExc. No document-level allowances or charges are written, so the
             ' line total and the tax-exclusive total are equal.
-            Dim SumPdf As Decimal = 0
+            Dim SumInc As Decimal = 0
             Dim SumExc As Decimal = 0
             Dim SubAmount As Decimal = 0
             Dim SumTotExc As Decimal = 0
 
-            For Each taxRec In ls
+            For Each taxRec In taxRecords
                 If taxRec.Exclusive <> taxRec.ExclusiveOld Then ' verwerk niet met 2 decimalen, maar zoek exacte enigste factuur regel met De-BTW
                     ' The changed line is found by its ID, which its record shares.
-                    Dim rege = doc.CreditNoteLine.Find(Function(rl) rl.ID = taxRec.ID)
+                    Dim line = doc.CreditNoteLine.Find(Function(rl) rl.ID = taxRec.ID)
                     ' The new net amount is formatted to two decimals before it is stored, as the
                     ' line amounts were when they were first written.
-                    rege.LineExtensionAmount.Value = CDec(taxRec.Exclusive.ToString("n2"))
+                    line.LineExtensionAmount.Value = CDec(taxRec.Exclusive.ToString("n2"))
                 End If
 
 
                 ' Verslag maken
-                SumPdf += taxRec.Inclusive
+                SumInc += taxRec.Inclusive
                 SumExc += taxRec.Exclusive
                 SubAmount += taxRec.Exclusive
             Next
 
             ' BTW Groupering
 
-            If ls.Count > 0 Then
-                ' One VAT subtotal is built per distinct rate in ls.
-                Dim groupTax = ls _
+            If taxRecords.Count > 0 Then
+                ' One VAT subtotal is built per distinct rate in taxRecords.
+                Dim groupTax = taxRecords _
                                 .GroupBy(Function(r) r.BTW) _
                                 .Select(Function(g) New With {.BTW = g.Key, .SumInclusive = g.Sum(Function(r) r.Inclusive), .SumExclusive = g.Sum(Function(r) r.Exclusive), .Target = g.Sum(Function(r) r.Inclusive) / (1 + (CDec(g.Key) / 100))}) _
                                 .ToList
 
-                ' TaxTotal and the monetary totals are written only when ls has records; a credit
-                ' note without lines gets neither.
+                ' TaxTotal and the monetary totals are written only when taxRecords has records; a
+                ' credit note without lines gets neither.
                 .TaxTotal = New List(Of CommonAggregateComponents.TaxTotalType)({New CommonAggregateComponents.TaxTotalType()})
                 With .TaxTotal(0)
 
@@ -1296,17 +1297,17 @@ Partial Public Class Fits_Ulb
                     ' 27.00. The subtotals split this as 21.00 and 6.00. They come from the same
                     ' records, so they add up to this total before each is rounded to two
                     ' decimals.
-                    .TaxAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = (SumPdf - SumExc).ToString("N2")}
+                    .TaxAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = (SumInc - SumExc).ToString("N2")}
 
                     .TaxSubtotal = New List(Of CommonAggregateComponents.TaxSubtotalType)
-                    For Each ib In groupTax
-                        Console.WriteLine(String.Format("BTW: {0}, SumInclusive: {1}, SumExclusive: {2}, Target: {3}", ib.BTW, ib.SumInclusive, ib.SumExclusive, ib.Target))
+                    For Each taxGroup In groupTax
+                        Console.WriteLine(String.Format("BTW: {0}, SumInclusive: {1}, SumExclusive: {2}, Target: {3}", taxGroup.BTW, taxGroup.SumInclusive, taxGroup.SumExclusive, taxGroup.Target))
                         ' Example: one line of 10.00 inclusive at 21% with an exclusive amount of
                         ' 8.26 gives a tax of 1.74. Rate times base, 8.26 × 0.21 = 1.7346, would
                         ' round to 1.73. The difference keeps base plus tax equal to the inclusive
                         ' amount.
-                        Dim TaxAmnt = ib.SumInclusive - ib.SumExclusive
-                        Dim LineAmnt = ib.SumExclusive
+                        Dim TaxAmnt = taxGroup.SumInclusive - taxGroup.SumExclusive
+                        Dim LineAmnt = taxGroup.SumExclusive
                         ts = New CommonAggregateComponents.TaxSubtotalType()
                         ts.TaxableAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = LineAmnt.ToString("n2")}
                         ts.TaxAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = TaxAmnt.ToString("n2")}
@@ -1314,10 +1315,10 @@ Partial Public Class Fits_Ulb
                         With ts.TaxCategory
                             ' This must stay the same Z/S test as on the lines; otherwise a
                             ' subtotal would not pair with the categories of its lines.
-                            .ID = New UnqualifiedDataTypes.IdentifierType With {.Value = IIf(ib.BTW = 0, "Z", "S")}
+                            .ID = New UnqualifiedDataTypes.IdentifierType With {.Value = IIf(taxGroup.BTW = 0, "Z", "S")}
                             .ID.schemeID = "UNCL5305"
                             ' The rate is rounded to two decimals: 5.5 becomes 5.50.
-                            .Percent = CDec(ib.BTW.ToString("N2"))
+                            .Percent = CDec(taxGroup.BTW.ToString("N2"))
                             .TaxScheme = New UblSharp.CommonAggregateComponents.TaxSchemeType()
                             .TaxScheme.ID = "VAT"
                         End With
@@ -1333,7 +1334,7 @@ Partial Public Class Fits_Ulb
 
 
                     .TaxExclusiveAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = SumExc.ToString("n2")}
-                    .TaxInclusiveAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = SumPdf.ToString("n2")}
+                    .TaxInclusiveAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = SumInc.ToString("n2")}
                     ' PrepaidAmount is written only when _Paid is nonzero.
                     If _Paid <> 0 Then
                         .PrepaidAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = _Paid.ToString("n2")}
@@ -1343,7 +1344,7 @@ Partial Public Class Fits_Ulb
                     ' Example: total 100.00, paid 99.98 gives rounding -0.02 and payable 0.00, so
                     ' 100.00 - 99.98 - 0.02 = 0. With nothing paid, the full 100.00 is payable and
                     ' no rounding element is written.
-                    Dim rounding As Decimal = Math.Round(SumPdf, 2) - Math.Round(_Paid, 2)
+                    Dim rounding As Decimal = Math.Round(SumInc, 2) - Math.Round(_Paid, 2)
                     If Math.Abs(rounding) < 0.03 Then
                         .PayableRoundingAmount = New UnqualifiedDataTypes.AmountType With {.currencyID = "EUR", .Value = (-rounding).ToString("n2")}
                         rounding = 0
@@ -1359,19 +1360,19 @@ Partial Public Class Fits_Ulb
         Try
             ' From here on, everything runs under the caller's culture again.
             Threading.Thread.CurrentThread.CurrentCulture = OriginalCulture
-            Dim xmls As String = ConvertToXml(doc)
+            Dim xmlString As String = ConvertToXml(doc)
             ' The file name is the prefix plus FactuurNr padded to eight digits, so 1234 gives the
             ' prefix followed by "00001234.xml".
-            Dim fileUse As String = IO.Path.Combine(_ResultPath, String.Format("{0}{1:00000000}.xml", m_PrefixCreditNote, FactuurNr))
+            Dim creditNoteFilePath As String = IO.Path.Combine(_ResultPath, String.Format("{0}{1:00000000}.xml", m_PrefixCreditNote, FactuurNr))
 
             ' The result folder is created when missing. An existing file with the same name is
             ' overwritten, because append is False.
             If Not IO.Directory.Exists(_ResultPath) Then IO.Directory.CreateDirectory(_ResultPath)
-            My.Computer.FileSystem.WriteAllText(fileUse, xmls, False)
+            My.Computer.FileSystem.WriteAllText(creditNoteFilePath, xmlString, False)
 
             ' _ResultingFile is set only after the write succeeds; on failure it keeps its earlier
             ' value.
-            _ResultingFile = fileUse
+            _ResultingFile = creditNoteFilePath
 
         Catch ex As Exception
             RaiseEvent UBLError(99, ex.Message & vbCrLf & ex.StackTrace)

@@ -210,14 +210,14 @@ Partial Public Class Fits_Ulb
             End Set
         End Property
         Friend TaxInclusive As Double
-        Friend TaxAmont As Double
+        Friend TaxAmount As Double
         ''' <summary>
         ''' Rounding to 4 places removes binary floating-point residue from the subtraction; 121.0 -
         ''' 21.0 gives 100.0.
         ''' </summary>
         Public ReadOnly Property TaxExclusive As Double
             Get
-                Return Math.Round(Me.TaxInclusive - Me.TaxAmont, 4)
+                Return Math.Round(Me.TaxInclusive - Me.TaxAmount, 4)
             End Get
 
 

@@ -733,31 +733,31 @@ Partial Public Class Fits_Ulb
                                             invoiceLine.Item = New ItemType()
 
                                             With invoiceLine.Item
-                                                Dim adres = ""
+                                                Dim persons = ""
                                                 If myReader("Adults") <> 0 Then
-                                                    adres = myReader("Adults").ToString & "a "
+                                                    persons = myReader("Adults").ToString & "a "
                                                 End If
                                                 ' The column name is read exactly as spelled;
                                                 ' renaming it in the procedure breaks this line.
                                                 If myReader("Childern") <> 0 Then
-                                                    adres &= myReader("Childern").ToString & "c "
+                                                    persons &= myReader("Childern").ToString & "c "
                                                 End If
                                                 If myReader("Babies") <> 0 Then
-                                                    adres &= myReader("Babies").ToString & "b "
+                                                    persons &= myReader("Babies").ToString & "b "
                                                 End If
                                                 ' Example: 2 adults, 1 child, 0 babies gives " (2a
                                                 ' 1c)". With all three at zero the suffix stays
                                                 ' empty.
-                                                adres = adres.Trim
-                                                If Len(adres) > 0 Then
-                                                    adres = " (" & adres & ")"
+                                                persons = persons.Trim
+                                                If Len(persons) > 0 Then
+                                                    persons = " (" & persons & ")"
                                                 End If
 
                                                 .Description = New List(Of TextType) From {New TextType()}
                                                 ' Dates print as yyyy/MM/dd, e.g. 2024/03/05. The
                                                 ' "/" is literal only because the invariant culture
                                                 ' is active here.
-                                                .Description(0).Value = $"{myReader("Roomtype").ToString} - {myReader("DateFrom"):yyyy/MM/dd}-{myReader("DateTo"):yyyy/MM/dd} {adres}"
+                                                .Description(0).Value = $"{myReader("Roomtype").ToString} - {myReader("DateFrom"):yyyy/MM/dd}-{myReader("DateTo"):yyyy/MM/dd} {persons}"
                                                 .Name = $"{myReader("Roomtype").ToString}"
                                                 .ClassifiedTaxCategory = New List(Of TaxCategoryType) From {New TaxCategoryType}
                                                 With .ClassifiedTaxCategory(0)
@@ -782,13 +782,13 @@ Partial Public Class Fits_Ulb
                                             ' first result set of Acc_UBL_NoteLines must always
                                             ' include Arrid, PriceA, PriceB and PriceC, even when
                                             ' they are null.
-                                            Dim ordinalA As Integer = myReader.GetOrdinal("Arrid")
+                                            Dim ordinalArrid As Integer = myReader.GetOrdinal("Arrid")
                                             ' The A supplement needs a non-null Arrid and a
                                             ' non-null, non-zero PriceA. The B and C supplements
                                             ' below only check their own price, not Arrid.
-                                            If Not myReader.IsDBNull(ordinalA) Then
-                                                Dim hulp As Integer = myReader.GetOrdinal("PriceA")
-                                                If Not myReader.IsDBNull(hulp) Then
+                                            If Not myReader.IsDBNull(ordinalArrid) Then
+                                                Dim ordinalA As Integer = myReader.GetOrdinal("PriceA")
+                                                If Not myReader.IsDBNull(ordinalA) Then
                                                     If myReader("PriceA") <> 0 Then
                                                         itemPriceExclusive = myReader.Item("PriceA") * sign
                                                         itemCount = myReader.Item("Aantal")

@@ -43,9 +43,9 @@ Public Class Peppol
         _LstErrMsg = String.Empty
         Dim responseTask As Task(Of HttpResponseMessage) = _httpClient.PostAsync(endpoint, New StringContent(JsonSerializer.Serialize(request), Encoding.UTF8, "application/json"))
         Try
-            Dim j As Task(Of String) = responseTask.Result.Content.ReadAsStringAsync()
+            Dim content As Task(Of String) = responseTask.Result.Content.ReadAsStringAsync()
 
-            Return Task.FromResult(Of T)(JsonSerializer.Deserialize(Of T)(j.Result))
+            Return Task.FromResult(Of T)(JsonSerializer.Deserialize(Of T)(content.Result))
         Catch ex As Exception
             _LstErrMsg = ex.Message
             Return Nothing
@@ -53,26 +53,25 @@ Public Class Peppol
     End Function
 
     Public Function SendInvoice(ubl As String) As Boolean
-        Dim response = New BaseResponse(Of SendInvoiceResponse)()
         Dim bRetVal As Boolean = False
 
         Try
-            Dim response1 As BaseResponse(Of SendInvoiceResponse) = PostAsync(Of BaseResponse(Of SendInvoiceResponse))("Peppol/Invoice", New SendInvoiceRequest() With {
+            Dim response As BaseResponse(Of SendInvoiceResponse) = PostAsync(Of BaseResponse(Of SendInvoiceResponse))("Peppol/Invoice", New SendInvoiceRequest() With {
                                                                                                                              .UBL = ubl,
                                                                                                                              .CallbackIdentifier = "hotel"
                                                                                                                          })?.Result
 
-            If response1 Is Nothing Then
+            If response Is Nothing Then
                 ' Falls back to the stored exception text, or to a generic message when none was
                 ' kept.
-                _ErrorMessage = $"{If(String.IsNullOrWhiteSpace(_LstErrMsg), "No response from server", _LstErrMsg)}"
+                _ErrorMessage = If(String.IsNullOrWhiteSpace(_LstErrMsg), "No response from server", _LstErrMsg)
 
                 Return False
             End If
 
             ' Neither property is cleared between calls, so read only the one matching the return
             ' value.
-            _DocumentId = response1.Result.DocumentId
+            _DocumentId = response.Result.DocumentId
             bRetVal = True
         Catch ex As Exception
             _ErrorMessage = ex.Message
@@ -101,12 +100,8 @@ Public Class Peppol
     End Function
 
     Public Function JsonSerialize(input As String) As String
-        Dim sRetVal As String = ""
-
         ' Gives a JSON string literal, e.g. abc becomes "abc" with the quotes.
-        sRetVal = JsonSerializer.Serialize(input)
-
-        Return sRetVal
+        Return JsonSerializer.Serialize(input)
     End Function
 
 End Class

@@ -147,8 +147,6 @@ Partial Public Class Fits_Ulb
                 With .Party
                     .EndpointID = New UblSharp.UnqualifiedDataTypes.IdentifierType() With {
                         .Value = _CustHeader.BTW}
-                    .EndpointID = New UblSharp.UnqualifiedDataTypes.IdentifierType() With {
-                        .Value = _CustHeader.BTW}
 
                     ' A customer endpoint already held in _CustomerPartyEndpoint and
                     ' _CustomerPartySchemeID takes priority over the one derived from _CustHeader.
@@ -344,15 +342,6 @@ Partial Public Class Fits_Ulb
                                                             .ID = "VAT"
                                                         }
                                                 End With
-                                                .ClassifiedTaxCategory = {New UblSharp.CommonAggregateComponents.TaxCategoryType}.ToList
-                                                With .ClassifiedTaxCategory(0)
-                                                    .ID = New UnqualifiedDataTypes.IdentifierType With {.Value = IIf(TaxPercentage = 0, "Z", "S")}
-                                                    .ID.schemeID = "UNCL5305"
-                                                    .Percent = TaxPercentage
-                                                    .TaxScheme = New UblSharp.CommonAggregateComponents.TaxSchemeType With {
-                                                        .ID = "VAT"
-                                                    }
-                                                End With
                                             End With
 
                                             .Price = New UblSharp.CommonAggregateComponents.PriceType
@@ -429,8 +418,6 @@ Partial Public Class Fits_Ulb
                             ' every price on the note.
                             Using iR As SqlDataReader = .ExecuteReader
                                 If iR.HasRows Then
-                                    Debug.Print("ijgijigjgijgijgijijijijijiji")
-
                                     Do While iR.Read
                                         NoteList.Add(New NoteListItem With {
                                                       .NoteID = iR("NoteID"),
@@ -478,7 +465,7 @@ Partial Public Class Fits_Ulb
                                             ' fractional Aantal to a whole number using banker's
                                             ' rounding: 2.5 becomes 2.
                                             Count = iR("Aantal") * InvoiceSign
-                                            SubTotal = CDec(Price) * CDec(Count)
+                                            SubTotal = Price * Count
                                             ' A negative price moves its sign to the quantity.
                                             ' Price -10 with quantity 2 becomes price 10 with
                                             ' quantity -2, while Amount and SubTotal both stay
@@ -487,7 +474,6 @@ Partial Public Class Fits_Ulb
                                                 Count = -Count
                                                 Price = -Price
                                             End If
-                                            Amount = 0
                                             TaxPercentage = iR("BTW")
                                             cl = New UblSharp.CommonAggregateComponents.CreditNoteLineType
                                             Amount = Price * Count
@@ -641,7 +627,7 @@ Partial Public Class Fits_Ulb
                                                     .ID = lineId
                                                     .CreditedQuantity = New UnqualifiedDataTypes.QuantityType With {
                                                                                .unitCode = "H87",
-                                                                               .Value = 1 * Count
+                                                                               .Value = Count
                                                                       }
 
                                                     .Item = New UblSharp.CommonAggregateComponents.ItemType
@@ -705,7 +691,6 @@ Partial Public Class Fits_Ulb
                                     Using iR As SqlDataReader = .ExecuteReader
                                         If iR.HasRows Then
                                             Do While iR.Read
-                                                Amount = 0
                                                 ' The note's sign is applied to the price before
                                                 ' anything else. A note with Teken -1 therefore
                                                 ' turns all of its amounts around.
@@ -785,7 +770,6 @@ Partial Public Class Fits_Ulb
                                                         If Not iR.IsDBNull(PriceAOrdinal) AndAlso iR("PriceA") <> 0 Then
                                                             Price = iR("PriceA") * NoteSign
                                                             Count = iR("Aantal")
-                                                            Amount = 0
                                                             Amount = Price * Count
                                                             SubTotal = Amount
                                                             If Amount < 0 Then
@@ -848,7 +832,6 @@ Partial Public Class Fits_Ulb
                                                     If Not iR.IsDBNull(PriceBOrdinal) AndAlso iR("PriceB") <> 0 Then
                                                         Price = iR("PriceB") * NoteSign
                                                         Count = iR("Aantal")
-                                                        Amount = 0
                                                         Amount = Price * Count
                                                         SubTotal = Amount
                                                         If Amount < 0 Then
@@ -906,7 +889,6 @@ Partial Public Class Fits_Ulb
                                                     If Not iR.IsDBNull(PriceCOrdinal) AndAlso iR("PriceC") <> 0 Then
                                                         Price = iR("PriceC") * NoteSign
                                                         Count = iR("Aantal")
-                                                        Amount = 0
                                                         Amount = Price * Count
                                                         SubTotal = Amount
                                                         If Amount < 0 Then
@@ -970,12 +952,11 @@ Partial Public Class Fits_Ulb
                                                 Do While iR.Read
                                                     Price = iR("Price") * NoteSign
                                                     Count = iR("Aantal")
-                                                    SubTotal = CDec(Price) * CDec(Count)
+                                                    SubTotal = Price * Count
                                                     If Price < 0 Then
                                                         Price = -Price
                                                         Count = -Count
                                                     End If
-                                                    Amount = 0
                                                     TaxPercentage = iR("BTW")
                                                     cl = New UblSharp.CommonAggregateComponents.CreditNoteLineType
                                                     Amount = Price * Count
@@ -1260,7 +1241,6 @@ Partial Public Class Fits_Ulb
             Dim SumInc As Decimal = 0
             Dim SumExc As Decimal = 0
             Dim SubAmount As Decimal = 0
-            Dim SumTotExc As Decimal = 0
 
             For Each taxRec In taxRecords
                 If taxRec.Exclusive <> taxRec.ExclusiveOld Then ' verwerk niet met 2 decimalen, maar zoek exacte enigste factuur regel met De-BTW

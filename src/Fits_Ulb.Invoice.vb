@@ -410,15 +410,6 @@ Partial Public Class Fits_Ulb
                                         .ID = New IdentifierType() With {.Value = "VAT"}
                                     }
                                         End With
-                                        .ClassifiedTaxCategory = New List(Of TaxCategoryType) From {New TaxCategoryType}
-                                        With .ClassifiedTaxCategory(0)
-                                            .ID = New IdentifierType With {.Value = IIf(btw = 0, "Z", "S")}
-                                            .ID.schemeID = "UNCL5305"
-                                            .Percent = btw
-                                            .TaxScheme = New TaxSchemeType With {
-                                        .ID = New IdentifierType() With {.Value = "VAT"}
-                                    }
-                                        End With
                                     End With
                                     invoiceLine.Price = New PriceType()
 
@@ -474,7 +465,6 @@ Partial Public Class Fits_Ulb
 
                         Using myReader = .ExecuteReader()
                             If myReader.HasRows Then
-                                Debug.Print("ijgijigjgijgijgijijijijijiji")
                                 Do While myReader.Read()
                                     ' Teken is the sign applied to every amount of that note,
                                     ' usually 1 or -1.
@@ -507,13 +497,10 @@ Partial Public Class Fits_Ulb
                                         itemPriceExclusive = myReader.Item("Price") * InvoiceSign
                                         itemCount = myReader.Item("Aantal")
 
-                                        totalActual = 0
                                         btw = myReader.Item("BTW")
                                         invoiceLine = New InvoiceLineType
 
                                         Dim taxLineTotal = itemPriceExclusive * itemCount
-                                        totalActual = itemPriceExclusive * itemCount
-                                        Dim exTot = totalActual
                                         ' The sign moves onto the quantity and the line amount,
                                         ' and the unit price stays positive. Example: Price -10,
                                         ' Aantal 2, 21% gives quantity -2, a line amount of
@@ -521,12 +508,10 @@ Partial Public Class Fits_Ulb
                                         ' price matches the line amount.
                                         If itemPriceExclusive < 0 Then
                                             itemCount = -itemCount
-                                            totalActual = -totalActual
-                                            exTot = totalActual * -1
                                         End If
                                         invoiceLine.LineExtensionAmount = New AmountType() With {
                                            .currencyID = "EUR",
-                                           .Value = Format(Math.Round(exTot / (1 + (btw / 100)), 2), "n2")
+                                           .Value = Format(Math.Round(taxLineTotal / (1 + (btw / 100)), 2), "n2")
                                        }
                                         ' The tax record keeps the signed total (-20 in the
                                         ' example above), so the line and its record carry the
@@ -707,7 +692,6 @@ Partial Public Class Fits_Ulb
 
                                         Do While myReader.Read()
                                             ' For each product sold
-                                            totalActual = 0
                                             itemPriceExclusive = myReader.Item("Price") * sign
                                             itemCount = myReader.Item("Aantal")
                                             ' A negative price times the note's sign is made
@@ -845,7 +829,6 @@ Partial Public Class Fits_Ulb
                                                 If myReader.Item("PriceB") <> 0 Then
                                                     itemPriceExclusive = myReader.Item("PriceB") * sign
                                                     itemCount = myReader.Item("Aantal")
-                                                    totalActual = 0
                                                     If itemPriceExclusive < 0 Then
                                                         itemPriceExclusive = -itemPriceExclusive
                                                         itemCount = -itemCount
@@ -895,7 +878,6 @@ Partial Public Class Fits_Ulb
                                                 If myReader.Item("PriceC") <> 0 Then
                                                     itemPriceExclusive = myReader.Item("PriceC") * sign
                                                     itemCount = myReader.Item("Aantal")
-                                                    totalActual = 0
                                                     If itemPriceExclusive < 0 Then
                                                         itemPriceExclusive = -itemPriceExclusive
                                                         itemCount = -itemCount

@@ -14,7 +14,7 @@ Partial Public Class Fits_Ulb
     ''' Example: "BE 0123.456.789" gives "BE0123456789".
     ''' </summary>
     Private Function LetterAndDigitOnly(ByVal S As String) As String
-        Return New String(S.Select(Function(c) c).Where(Function(c) Char.IsLetterOrDigit(c)).ToArray)
+        Return New String(S.Where(Function(c) Char.IsLetterOrDigit(c)).ToArray)
     End Function
     ''' <summary>
     ''' The serializer writes an XML declaration before the root, so ChildNodes(1) is the document
@@ -99,10 +99,6 @@ Partial Public Class Fits_Ulb
     End Sub
 
     Private Class CustHeader
-        Public Sub New()
-            MyBase.New()
-        End Sub
-
         Friend Property Naam As String
         Friend Property Titles As String
         Friend Property Contact As String
@@ -136,7 +132,7 @@ Partial Public Class Fits_Ulb
         ''' </summary>
         Friend ReadOnly Property OndernemingsNummer As String
             Get
-                Return New String(Me.BTW.Select(Function(c) c).Where(Function(c) Char.IsDigit(c)).ToArray())
+                Return New String(Me.BTW.Where(Function(c) Char.IsDigit(c)).ToArray())
             End Get
         End Property
     End Class
@@ -182,7 +178,7 @@ Partial Public Class Fits_Ulb
         End Property
         Friend ReadOnly Property OndernemingsNummer As String
             Get
-                Return New String(Me.BTW.Select(Function(c) c).Where(Function(c) Char.IsDigit(c)).ToArray())
+                Return New String(Me.BTW.Where(Function(c) Char.IsDigit(c)).ToArray())
             End Get
         End Property
 
@@ -193,7 +189,7 @@ Partial Public Class Fits_Ulb
         ''' </summary>
         Friend ReadOnly Property BTWNummer As String
             Get
-                Return New String(Me.Country & New String(Me.BTW.Select(Function(c) c).Where(Function(c) Char.IsLetterOrDigit(c)).ToArray()))
+                Return Me.Country & New String(Me.BTW.Where(Function(c) Char.IsLetterOrDigit(c)).ToArray())
             End Get
         End Property
     End Class

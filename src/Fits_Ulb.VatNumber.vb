@@ -8,8 +8,7 @@ Partial Public Class Fits_Ulb
         Dim Resultaat As String = BTW
 
         ' Stap 2: Verwijder alle tekens die geen letter of cijfer zijn
-        Dim nieuw = Resultaat.Select(Function(c As Char) c).
-                Where(Function(c As Char) Char.IsLetterOrDigit(c))
+        Dim nieuw = Resultaat.Where(Function(c As Char) Char.IsLetterOrDigit(c))
         ' Example: "be 0123.456" becomes "BE0123456".
         Resultaat = (New String(nieuw.ToArray())).ToUpper()
         ' Nothing equals "" in VB, so a missing country code adds nothing.

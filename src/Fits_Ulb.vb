@@ -200,7 +200,6 @@ FROM [dbo].[Reg] ORDER BY [id] DESC;"
             'sql auth
             'decrypt password
             Dim Crypt As New ClassCrypt
-            Dim TextEncoding As System.Text.Encoding = System.Text.Encoding.Default
             Dim cpher As String = Base64Decode(Password)
             Dim strPassword As String = Crypt.DecryptData(cpher, StrReverse("YOUR_DECRYPTION_KEY"))
             _ConnectionString = String.Format("Server={0};Database={1};User Id={2};Password={3}", Server, Database, User, strPassword)

@@ -20,7 +20,7 @@ Partial Public Class Fits_Ulb
     ''' The serializer writes an XML declaration before the root, so ChildNodes(1) is the document
     ''' element and the XPath below is relative to it.
     ''' </summary>
-    Private Function ConvertToXml(Doc As UblSharp.InvoiceType)
+    Private Function ConvertToXml(Doc As UblSharp.InvoiceType) As String
         Dim xmlSerializer As New XmlSerializer(Doc.GetType)
         Dim xml As String
         Using sw As StringWriter = New Utf8StringWriter
@@ -45,7 +45,7 @@ Partial Public Class Fits_Ulb
         xml = xmlDoc.OuterXml
         Return xml
     End Function
-    Private Function ConvertToXml(Doc As UblSharp.CreditNoteType)
+    Private Function ConvertToXml(Doc As UblSharp.CreditNoteType) As String
         Dim xmlSerializer As New XmlSerializer(Doc.GetType)
         Dim xml As String
         Using sw As StringWriter = New Utf8StringWriter

@@ -4,10 +4,10 @@ Imports System.Linq
 Imports System.Xml.Serialization
 Partial Public Class Fits_Ulb
     Private Function MakeBTWNummer(BTW As String, Code10 As String) As String
-        ' Stap 1: Initialiseer de Uitvoer String met de originele string
+        ' Initialiseer de Uitvoer String met de originele string
         Dim Resultaat As String = BTW
 
-        ' Stap 2: Verwijder alle tekens die geen letter of cijfer zijn
+        ' Verwijder alle tekens die geen letter of cijfer zijn
         Dim nieuw = Resultaat.Where(Function(c As Char) Char.IsLetterOrDigit(c))
         ' Example: "be 0123.456" becomes "BE0123456".
         Resultaat = (New String(nieuw.ToArray())).ToUpper()
